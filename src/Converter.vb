@@ -126,6 +126,7 @@ Public Class Converter
         End If
 
         m_eventArgs.OutputFormat = OutputFormat
+        m_eventArgs.OutputTempFormat = OutputFormat
         m_eventArgs.Quality = Quality
         m_eventArgs.FileName = InputFile
         m_eventArgs.OutputFile = OutputFile
@@ -192,6 +193,7 @@ Public Class Converter
     Public Sub StopConvert()
         ' The process is killed first so the worker's WaitForExit returns. STATE_STOPPED is raised
         ' even when nothing was running.
+        m_stopped = True
         If Not m_process Is Nothing AndAlso Not m_process.HasExited Then
             m_process.Kill()
         End If

@@ -1,4 +1,7 @@
 Namespace My
     Partial Friend Class MyApplication
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.Zenvitor.AudioConverter.MainForm
+        End Sub
     End Class
 End Namespace
