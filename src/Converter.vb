@@ -191,8 +191,8 @@ Public Class Converter
     End Sub
 
     Public Sub StopConvert()
-        ' The process is killed first so the worker's WaitForExit returns. STATE_STOPPED is raised
-        ' even when nothing was running.
+        ' The batch ends after the current file. The process is killed before the thread is aborted
+        ' so the worker's WaitForExit returns. STATE_STOPPED is raised even when nothing was running.
         m_stopped = True
         If Not m_process Is Nothing AndAlso Not m_process.HasExited Then
             m_process.Kill()
