@@ -28,19 +28,14 @@ Namespace Global.MediaInfoWrapper
         Private Shared Function ReadStreams(ByVal handle As IntPtr, ByVal kind As Integer, ByVal title As String) As List(Of StreamInfo)
             Dim streams As New List(Of StreamInfo)
             For n As Integer = 0 To MediaInfoA_Count_Get(handle, kind, New IntPtr(-1)).ToInt32 - 1
-                Dim s As New StreamInfo
-                s.Format = Marshal.PtrToStringAnsi(MediaInfoA_Get(handle, kind, New IntPtr(n), "Format", 1, 0))
-                s.FormatExtensions = Marshal.PtrToStringAnsi(MediaInfoA_Get(handle, kind, New IntPtr(n), "Format/Extensions", 1, 0))
-                s.PlayTime = Marshal.PtrToStringAnsi(MediaInfoA_Get(handle, kind, New IntPtr(n), "Duration", 1, 0))
-                s.FileSize = Marshal.PtrToStringAnsi(MediaInfoA_Get(handle, kind, New IntPtr(n), "FileSize", 1, 0))
+                Dim field = Function(parameter As String) Marshal.PtrToStringAnsi(MediaInfoA_Get(handle, kind, New IntPtr(n), parameter, 1, 0))
+                Dim item = Function(i As Integer, infoKind As Integer) Marshal.PtrToStringAnsi(MediaInfoA_GetI(handle, kind, New IntPtr(n), New IntPtr(i), infoKind))
+                Dim s As New StreamInfo With {.Format = field("Format"), .FormatExtensions = field("Format/Extensions"), .PlayTime = field("Duration"), .FileSize = field("FileSize")}
                 ' The stream's report: each field that MediaInfo shows in its own report (options
                 ' starting with "Y") and that has a value.
                 Dim sb As New System.Text.StringBuilder(title & vbCrLf)
                 For i As Integer = 0 To MediaInfoA_Count_Get(handle, kind, New IntPtr(n)).ToInt32 - 1
-                    Dim value As String = Marshal.PtrToStringAnsi(MediaInfoA_GetI(handle, kind, New IntPtr(n), New IntPtr(i), 1))
-                    If value <> "" AndAlso Marshal.PtrToStringAnsi(MediaInfoA_GetI(handle, kind, New IntPtr(n), New IntPtr(i), 3)).StartsWith("Y") Then
-                        sb.AppendLine(Marshal.PtrToStringAnsi(MediaInfoA_GetI(handle, kind, New IntPtr(n), New IntPtr(i), 4)).PadRight(32) & ": " & value)
-                    End If
+                    If item(i, 1) <> "" AndAlso item(i, 3).StartsWith("Y") Then sb.AppendLine(item(i, 4).PadRight(32) & ": " & item(i, 1))
                 Next
                 s.Inform = sb.ToString
                 streams.Add(s)
