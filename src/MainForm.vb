@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -7,7 +8,6 @@ Imports System.Windows.Forms
 Public Class MainForm
     Inherits Form
 
-    Private ReadOnly m_files As New List(Of String)
     Private WithEvents m_converter As Converter = Nothing
 
     Friend WithEvents lvFiles As New ListView With {.View = View.Details, .FullRowSelect = True, .MultiSelect = False, .Dock = DockStyle.Fill}
@@ -50,7 +50,6 @@ Public Class MainForm
         Dim infos As MediaInfo() = Converter.GetMediaInfos(Files)
         If infos Is Nothing Then Return
         For Each info As MediaInfo In infos
-            m_files.Add(info.FileName)
             lvFiles.Items.Add(New ListViewItem({Path.GetFileName(info.FileName), info.Format, info.DurationString, info.SizeString}) With {.Tag = info})
         Next
     End Sub
@@ -60,8 +59,9 @@ Public Class MainForm
     End Sub
 
     Private Sub btnStart_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnStart.Click
-        If m_files.Count = 0 Then Return
-        m_converter = New Converter(m_files.ToArray(), txtOutputDir.Text, cboFormat.Text, CType(cboQuality.SelectedIndex, enumOutputQuality), chkMerge.Checked)
+        If lvFiles.Items.Count = 0 Then Return
+        Dim files As String() = lvFiles.Items.Cast(Of ListViewItem).Select(Function(i) CType(i.Tag, MediaInfo).FileName).ToArray()
+        m_converter = New Converter(files, txtOutputDir.Text, cboFormat.Text, CType(cboQuality.SelectedIndex, enumOutputQuality), chkMerge.Checked)
         m_converter.StartConvert(False, chkCopyTags.Checked)
     End Sub
 
