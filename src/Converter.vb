@@ -167,9 +167,9 @@ Public Class Converter
         m_eventArgs.TotalSeconds = 0
         m_eventArgs.Progress = 0
 
-        ' Only the single-file constructor sets FileName and OutputFile before a first start. The
-        ' array constructor goes to start_convert_files.
-        If Not String.IsNullOrEmpty(m_eventArgs.FileName) AndAlso Not String.IsNullOrEmpty(m_eventArgs.OutputFile) AndAlso Not m_eventArgs.MergeFiles Then
+        ' Only the single-file constructor sets FileName and OutputFile before a first start and
+        ' leaves m_files empty. The array constructor goes to start_convert_files, every time.
+        If m_files Is Nothing AndAlso Not String.IsNullOrEmpty(m_eventArgs.FileName) AndAlso Not String.IsNullOrEmpty(m_eventArgs.OutputFile) AndAlso Not m_eventArgs.MergeFiles Then
             If WaitForExit Then
                 start_convert_file()
             Else
@@ -401,7 +401,12 @@ Public Class Converter
                 .StartInfo.Arguments = exArgs
                 .Start()
 
+                .BeginOutputReadLine()
+                .BeginErrorReadLine()
                 .WaitForExit()
+                ' Ends this pass's reads so that the second pass can start its own.
+                .CancelOutputRead()
+                .CancelErrorRead()
 
                 Dim status As Integer = .ExitCode
 

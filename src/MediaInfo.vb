@@ -113,6 +113,7 @@ Public Class MediaInfo
                 .BeginOutputReadLine()
                 .BeginErrorReadLine()
                 .WaitForExit()
+                .Dispose()
             End With
 
             If m_ffmpegOutput.Length > 0 Then
@@ -127,7 +128,7 @@ Public Class MediaInfo
             End If
 
         Catch ex As Exception
-
+            Logger.Log.e(ex)
         End Try
 
         Return 0

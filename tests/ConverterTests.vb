@@ -17,8 +17,9 @@ Public Class ConverterTests
     <Fact>
     Public Sub Batch_WritesOneOutputPerInputWithoutOverwriting()
         Dim files As String() = {Tone("a.wav", 2), Tone("b.wav", 2)}
-        Run(New Converter(files, Output(""), "MP3", enumOutputQuality.Standard, False))
-        Run(New Converter(files, Output(""), "MP3", enumOutputQuality.Standard, False))
+        Dim c As New Converter(files, Output(""), "MP3", enumOutputQuality.Standard, False)
+        Run(c)
+        Run(c)
         Assert.Equal({"a(1).mp3", "a.mp3", "b(1).mp3", "b.mp3"}, Directory.GetFiles(Output("")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Assert.Equal("MPEG Audio", MediaInfo.GetInfo(Output("a.mp3")).Format)
     End Sub
@@ -45,7 +46,11 @@ Public Class ConverterTests
 
     <Fact>
     Public Sub Merge_ToWavPassesThroughMp3First()
-        Run(New Converter({Tone("a.wav", 2), Tone("b.wav", 3)}, Output(""), "WAV", enumOutputQuality.Standard, True))
+        ' A title of many lines fills the encoder's log past what its pipe holds.
+        Dim c As New Converter({Tone("a.wav", 2, String.Join(vbLf, Enumerable.Range(1, 2000))), Tone("b.wav", 3)}, Output(""), "WAV", enumOutputQuality.Standard, True)
+        Dim join As New Threading.Thread(Sub() Run(c))
+        join.Start()
+        Assert.True(join.Join(60000))
         Assert.Equal({"a-merge.wav"}, Directory.GetFileSystemEntries(Output("")).Select(Function(f) Path.GetFileName(f)))
         Dim info As MediaInfo = MediaInfo.GetInfo(Output("a-merge.wav"))
         Assert.Equal("Wave", info.Format)
