@@ -28,13 +28,14 @@ Namespace Global.MediaInfoWrapper
         Private Shared Function ReadStreams(ByVal handle As IntPtr, ByVal kind As Integer, ByVal title As String) As List(Of StreamInfo)
             Dim streams As New List(Of StreamInfo)
             For n As Integer = 0 To MediaInfoA_Count_Get(handle, kind, New IntPtr(-1)).ToInt32 - 1
-                Dim field = Function(parameter As String) Marshal.PtrToStringAnsi(MediaInfoA_Get(handle, kind, New IntPtr(n), parameter, 1, 0))
-                Dim item = Function(i As Integer, infoKind As Integer) Marshal.PtrToStringAnsi(MediaInfoA_GetI(handle, kind, New IntPtr(n), New IntPtr(i), infoKind))
+                Dim stream As New IntPtr(n)
+                Dim field = Function(parameter As String) Marshal.PtrToStringAnsi(MediaInfoA_Get(handle, kind, stream, parameter, 1, 0))
+                Dim item = Function(i As Integer, infoKind As Integer) Marshal.PtrToStringAnsi(MediaInfoA_GetI(handle, kind, stream, New IntPtr(i), infoKind))
                 Dim s As New StreamInfo With {.Format = field("Format"), .FormatExtensions = field("Format/Extensions"), .PlayTime = field("Duration"), .FileSize = field("FileSize")}
                 ' The stream's report: each field that MediaInfo shows in its own report (options
                 ' starting with "Y") and that has a value.
                 Dim sb As New System.Text.StringBuilder(title & vbCrLf)
-                For i As Integer = 0 To MediaInfoA_Count_Get(handle, kind, New IntPtr(n)).ToInt32 - 1
+                For i As Integer = 0 To MediaInfoA_Count_Get(handle, kind, stream).ToInt32 - 1
                     If item(i, 1) <> "" AndAlso item(i, 3).StartsWith("Y") Then sb.AppendLine(item(i, 4).PadRight(32) & ": " & item(i, 1))
                 Next
                 s.Inform = sb.ToString
