@@ -8,7 +8,7 @@ Public Class Logger
     Friend Shared ReadOnly Property Log() As Log
         Get
             If m_log Is Nothing Then
-                m_log = New Log(Config.LogFile, "20150626")
+                m_log = New Log(Config.LogFile, Config.Version)
                 m_log.Check()
             End If
 
