@@ -12,8 +12,7 @@ Public Class Config
             If String.IsNullOrEmpty(FormatDescription) Then FormatDescription = "All Support Formats"
             ' Entries alternate label and patterns, separated by "|", as the Windows Forms file
             ' dialog expects. A stray "|" inside a label would shift every later pair.
-            Dim Filter As String = FormatDescription & "|*.mp4;*.m4b;*.m4v;*.mp4v;*.3gp;*.3g2;*.mov;*.qt;*.ogm;*.ogg;*.flv;*.f4v;*.avi;*.mp3;*.wma;*.wav;*.aac;*.m4a;*.m4p;*.flac;*.ape;*.weba;*.mpeg;*.mpg;*.dat;*.wmv;*.asf;*.vob;*.psp;*.vcd;*.mkv;*.swf;*.rmvb;*.dpg;*.ts;*.webm;*.ogv;*.dv;|All Files(*.*)|*.*;"
-            Return Filter
+            Return FormatDescription & "|*.mp4;*.m4b;*.m4v;*.mp4v;*.3gp;*.3g2;*.mov;*.qt;*.ogm;*.ogg;*.flv;*.f4v;*.avi;*.mp3;*.wma;*.wav;*.aac;*.m4a;*.m4p;*.flac;*.ape;*.weba;*.mpeg;*.mpg;*.dat;*.wmv;*.asf;*.vob;*.psp;*.vcd;*.mkv;*.swf;*.rmvb;*.dpg;*.ts;*.webm;*.ogv;*.dv;|All Files(*.*)|*.*;"
         End Get
     End Property
 

@@ -72,7 +72,7 @@ Public Class Converter
 
     Public Event onConvertStateChanged(ByVal sender As Converter, ByVal e As ConverterEventArgs)
     Public Event onConvertProgressChanged(ByVal sender As Converter, ByVal e As ConverterEventArgs)
-    Private Sub UpdateState(ByVal state As Zenvitor.AudioConverter.enumConvertState)
+    Private Sub UpdateState(ByVal state As enumConvertState)
         m_eventArgs.State = state
         ' On completion, progress is forced to 100 and its event is raised before the state event.
         If state = enumConvertState.STATE_COMPLETED Then
@@ -374,7 +374,7 @@ Public Class Converter
         Dim _audio_bitrate As String = get_audio_bitrate()
         ' Named after the first input, so m_files must not be empty. For example, "song.wav"
         ' becomes "song-merge.mp3".
-        Dim _outputFilename As String = String.Format("{0}-merge.{1}", IO.Path.GetFileNameWithoutExtension(m_files(0).ToString), m_eventArgs.OutputFormat.ToLower)
+        Dim _outputFilename As String = String.Format("{0}-merge.{1}", IO.Path.GetFileNameWithoutExtension(m_files(0)), m_eventArgs.OutputFormat.ToLower)
         _outputFilename = CommUtilities.Utils.GetNoDuplicateName(Path.Combine(m_eventArgs.OutputDir, _outputFilename))
         Dim _files As String = String.Empty
         Dim _totalseconds As Integer = 0
@@ -488,7 +488,7 @@ Public Class Converter
             If Not String.IsNullOrEmpty(outLine.Data) Then
                 ' Lines are trimmed and lower-cased, so "Duration:" and "size=" match the prefixes
                 ' below. Lines from both redirected streams arrive here.
-                Dim s As String = outLine.Data.ToString.Trim.ToLower
+                Dim s As String = outLine.Data.Trim.ToLower
 
                 If s.StartsWith("duration") Then
                     ' While merging, TotalSeconds already holds the summed input durations, so

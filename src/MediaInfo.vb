@@ -50,7 +50,7 @@ Public Class MediaInfo
                 s = .General(0).FileSize
                 If IsNumeric(s) Then
                     _info.Size = CLng(s)
-                    _info.SizeString = CommUtilities.Utils.FormatSizeFromByte(CDbl(_info.Size), 2)
+                    _info.SizeString = CommUtilities.Utils.FormatSizeFromByte(_info.Size, 2)
                 End If
 
                 Dim sb As New System.Text.StringBuilder
@@ -138,7 +138,7 @@ Public Class MediaInfo
     Private Sub OutputDataHandler(ByVal sendingProcess As Object, ByVal outLine As DataReceivedEventArgs)
         Try
             If Not String.IsNullOrEmpty(outLine.Data) Then
-                Dim data As String = outLine.Data.ToString.Trim
+                Dim data As String = outLine.Data.Trim
                 m_ffmpegOutput.AppendLine(data)
             End If
 
