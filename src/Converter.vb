@@ -264,11 +264,11 @@ Public Class Converter
                 If m_eventArgs.MergeFiles Then
                     ' Intermediate names come from the current time, not the input name, and all
                     ' apostrophes are removed.
-                    Dim _filepath As String = String.Format("{0}.{1}", CommUtilities.Utils.GetFilenameFromTime(True, ""), m_eventArgs.OutputTempFormat.ToLower).Replace("'", "")
-                    _real_output_file = Path.Combine(_temp_dir, _filepath)
+                    Dim _filename As String = String.Format("{0}.{1}", CommUtilities.Utils.GetFilenameFromTime(True, ""), m_eventArgs.OutputTempFormat.ToLower).Replace("'", "")
+                    _real_output_file = Path.Combine(_temp_dir, _filename)
                 Else
-                    Dim _n As String = String.Format("{0}.{1}", IO.Path.GetFileNameWithoutExtension(file), m_eventArgs.OutputTempFormat.ToLower).Replace("'", "")
-                    _real_output_file = CommUtilities.Utils.GetNoDuplicateName(Path.Combine(m_eventArgs.OutputDir, _n))
+                    Dim _filename As String = String.Format("{0}.{1}", IO.Path.GetFileNameWithoutExtension(file), m_eventArgs.OutputTempFormat.ToLower).Replace("'", "")
+                    _real_output_file = CommUtilities.Utils.GetNoDuplicateName(Path.Combine(m_eventArgs.OutputDir, _filename))
                 End If
 
                 Dim _exArgs As String = ""
@@ -279,9 +279,9 @@ Public Class Converter
                 End Select
                 ' -vn drops any video stream and -y overwrites an existing output. AdditionalArgs
                 ' is inserted unchanged before -vn.
-                Dim _agrs As String = String.Format("-i ""{0}"" {1} -ac {2} -ar {3} {4} -vn {5} -y ""{6}""", file, _audio_bitrate, AudioChannel, Me.AudioSamplingRate, m_eventArgs.AdditionalArgs, _exArgs, _real_output_file)
+                Dim _args As String = String.Format("-i ""{0}"" {1} -ac {2} -ar {3} {4} -vn {5} -y ""{6}""", file, _audio_bitrate, AudioChannel, Me.AudioSamplingRate, m_eventArgs.AdditionalArgs, _exArgs, _real_output_file)
                 With m_process
-                    .StartInfo.Arguments = _agrs
+                    .StartInfo.Arguments = _args
                     .Start()
 
                     .BeginOutputReadLine()
@@ -337,9 +337,9 @@ Public Class Converter
                 Case "aac"
                     _exArgs = " -f mp4 "
             End Select
-            Dim _agrs As String = String.Format("-i ""{0}"" {1} -ac {2} -ar {3} {4} -vn {5} -y ""{6}""", m_eventArgs.FileName, _audio_bitrate, AudioChannel, Me.AudioSamplingRate, m_eventArgs.AdditionalArgs, _exArgs, m_eventArgs.OutputFile)
+            Dim _args As String = String.Format("-i ""{0}"" {1} -ac {2} -ar {3} {4} -vn {5} -y ""{6}""", m_eventArgs.FileName, _audio_bitrate, AudioChannel, Me.AudioSamplingRate, m_eventArgs.AdditionalArgs, _exArgs, m_eventArgs.OutputFile)
             With m_process
-                .StartInfo.Arguments = _agrs
+                .StartInfo.Arguments = _args
                 .Start()
 
                 .BeginOutputReadLine()
@@ -496,9 +496,9 @@ Public Class Converter
                     If Not m_eventArgs.IsMerging Then
                         Dim _duration As String = CommUtilities.Utils.RegexGet(s, "\d+:+[\d\:]+", True)
                         If Not String.IsNullOrEmpty(_duration) Then
-                            Dim _s As Integer = CommUtilities.Utils.FormatTimeFromString2Second(_duration)
-                            If IsNumeric(_s) Then
-                                m_eventArgs.TotalSeconds = _s
+                            Dim _seconds As Integer = CommUtilities.Utils.FormatTimeFromString2Second(_duration)
+                            If IsNumeric(_seconds) Then
+                                m_eventArgs.TotalSeconds = _seconds
                             End If
 
                         End If
